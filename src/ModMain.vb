@@ -93,6 +93,8 @@ Module ModMain
             '
             KSPUDP_Close()
         Catch ex As Exception
+            Console.Error.WriteLine(ex.Message)
+            Environment.Exit(1)
         End Try
         End
 

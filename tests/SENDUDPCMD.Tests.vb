@@ -3,10 +3,11 @@
 ' another: they share SYSTEM.INI.
 Public Class SENDUDPCMDTests
     Private ReadOnly ProgramDir As String = AppDomain.CurrentDomain.BaseDirectory
+    Private ExitCode As Integer
     Private Const LoopbackIni As String = "[SYSTEM]" & vbCrLf & "BROADCASIPAD=127.0.0.1" & vbCrLf & "BROADCASEPORT={0}" & vbCrLf
 
-    ' Writes SYSTEM.INI ({0} is the port), runs the program and returns the frames received at
-    ' 127.0.0.1 on the port given, or on a free one.
+    ' Writes SYSTEM.INI ({0} is the port), runs the program, keeps its exit code and returns the
+    ' frames received at 127.0.0.1 on the port given, or on a free one.
     Private Function Run(ByVal ini As String, ByVal args As String, Optional ByVal port As Integer = 0) As List(Of String)
         Dim frames As New List(Of String)
         Using udp As New UdpClient(New IPEndPoint(IPAddress.Loopback, port))
@@ -17,6 +18,7 @@ Public Class SENDUDPCMDTests
             start.UseShellExecute = False
             Using p As Process = Process.Start(start)
                 Assert.True(p.WaitForExit(30000))
+                ExitCode = p.ExitCode
             End Using
             udp.Client.ReceiveTimeout = 1000
             Try
@@ -69,6 +71,12 @@ Public Class SENDUDPCMDTests
         Assert.DoesNotContain("EXEACTION", ini)
         Assert.DoesNotContain("ENDACTION", ini)
         Assert.DoesNotContain("REMACTION", ini)
+    End Sub
+
+    <Fact>
+    Public Sub OverflowingCodeSendsNothingAndExitsWithAnError()
+        Assert.Empty(Run(LoopbackIni, "99999999999"))
+        Assert.Equal(1, ExitCode)
     End Sub
 
     <Fact>

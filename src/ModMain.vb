@@ -40,8 +40,7 @@ Module ModMain
     Public G_Cmd(GC_MaxCmdCnt) As String
     Sub Main()
         ' Exits before the INI file is touched or any socket is opened.
-        Dim nrtn As Integer = KSPCheckDuplicateRun()
-        If nrtn < 0 Then
+        If KSPCheckDuplicateRun() < 0 Then
             End
         End If
 
@@ -106,16 +105,13 @@ Module ModMain
             ' "0007" and "12ab" gives "0012".
             If sPAR1.Substring(0, 1) >= "0" And sPAR1.Substring(0, 1) <= "9" Then
                 nd = Convert.ToInt32(Val(sPAR1))
-                Dim wkstr = nd.ToString("0000")
-                Return wkstr
+                Return nd.ToString("0000")
             End If
-            Dim ws As Integer = 1
             If sPAR1.Length > 3 Then
                 ' For more than 3 characters starting with a quote, the first and last characters
                 ' are removed whatever the last one is, e.g. "ABCD" in quotes gives ABCD.
                 If sPAR1.Substring(0, 1) = ControlChars.Quote Then
-                    Dim wstr = sPAR1.Substring(1, sPAR1.Length - 2)
-                    Return wstr
+                    Return sPAR1.Substring(1, sPAR1.Length - 2)
                 End If
                 Return sPAR1
             End If
@@ -245,21 +241,17 @@ Returns:
         On Error GoTo L1
         Dim sb As New StringBuilder(256)
 
-        Dim rtnint As Integer
-        Dim sDefault As String = iDef
         ' An empty default is passed so a missing or empty key can be detected, and the caller's
         ' default is then written to the file. The 256-character buffer cuts longer values.
-        rtnint = GetPrivateProfileString(iSec, iKey, "", sb, Convert.ToUInt32(sb.Capacity), iniFllPath)
+        GetPrivateProfileString(iSec, iKey, "", sb, Convert.ToUInt32(sb.Capacity), iniFllPath)
 
         Dim sWork As String = sb.ToString()
         If sWork = "" Then
-            rtnint = WritePrivateProfileString(iSec, iKey, sDefault, iniFllPath)
-            sWork = sDefault
+            WritePrivateProfileString(iSec, iKey, iDef, iniFllPath)
+            sWork = iDef
         End If
 
-        Dim s1 As String = sWork
-
-        KSPDoGetIniString = Trim(s1)
+        KSPDoGetIniString = Trim(sWork)
 
 L0:
         On Error GoTo 0
@@ -276,16 +268,10 @@ L1:
         On Error GoTo L1
         Dim sb As New StringBuilder(256)
 
-        Dim rtnint As Integer
-        Dim sDefault As String = iDef
         ' Here the default goes to the API instead, so nothing is ever written to the file.
-        rtnint = GetPrivateProfileString(iSec, iKey, sDefault, sb, Convert.ToUInt32(sb.Capacity), iniFllPath)
+        GetPrivateProfileString(iSec, iKey, iDef, sb, Convert.ToUInt32(sb.Capacity), iniFllPath)
 
-        Dim sWork As String = sb.ToString()
-
-        Dim s1 As String = sWork
-
-        KSPDoGetIniString2 = Trim(s1)
+        KSPDoGetIniString2 = Trim(sb.ToString())
 
 L0:
         On Error GoTo 0
@@ -299,9 +285,7 @@ L1:
                                  ByVal iStr As String, _
                                  ByVal iniFllPath As String)
         On Error GoTo L1
-        Dim sWork As String = iStr
-        Dim rtnint As Integer
-        rtnint = WritePrivateProfileString(iSec, iKey, sWork, iniFllPath)
+        WritePrivateProfileString(iSec, iKey, iStr, iniFllPath)
 
 L0:
         On Error GoTo 0

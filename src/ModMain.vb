@@ -149,7 +149,6 @@ Module ModMain
     ''' 9, Loc 9 gives "d".
     ''' </summary>
     Public Function KspGetField(ByRef Loc As Integer, ByVal lin As String) As String
-        Dim CON34 As String = Chr(34)
         Dim lng As Integer
         lng = lin.Length
         While lng > 0
@@ -175,7 +174,7 @@ Module ModMain
             ret = fld
             GoTo Returns
         End If
-        i = InStr(Loc, lin, CON34)
+        i = InStr(Loc, lin, ControlChars.Quote)
         If pstr = i + 1 Then
             Loc = pstr + 1
             ret = ""
@@ -188,7 +187,7 @@ Module ModMain
             '  reflect " field
             i = i + 1
             If i < lng Then
-                j = InStr(i, lin, CON34)
+                j = InStr(i, lin, ControlChars.Quote)
                 If j = i Then
                     fld = ""
                 End If

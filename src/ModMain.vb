@@ -51,7 +51,7 @@ Module ModMain
         DoInitDefault_MENUACTION()
 
         Dim sRETURN As String = C_DEFAULT_COMMAND
-        Dim m0 As Integer = 0
+        Dim nDummyCode As Integer = 0
 
         Dim sSendIPAd As String = ""
 
@@ -76,7 +76,7 @@ Module ModMain
             ' number, so the receiver sees two distinct frames.
             useq = KSPMakeUDPSeqNo()
             ' E.g. sequence 12 and code 0 give "0012#####0000#####$$", which is 20 characters.
-            wksdata = useq.ToString("0000") & "#####" & m0.ToString("0000") & "#####$$"
+            wksdata = useq.ToString("0000") & "#####" & nDummyCode.ToString("0000") & "#####$$"
             For i = 1 To KSDC_UDP_SNDCNT
                 Call DoSendUDPCmd(wksdata, sSendIPAd)
             Next i
@@ -235,18 +235,18 @@ Returns:
     Public Function KSPDoGetIniString(ByVal iSec As String, _
                                       ByVal iKey As String, _
                                       ByVal iDef As String, _
-                                      ByVal iniFllPath As String) As String
+                                      ByVal iniFullPath As String) As String
         ' VistaではなぜかIniが空文字で返ってくるので強制的にCからはんだ状態で使う'
         On Error GoTo L1
         Dim sb As New StringBuilder(256)
 
         ' An empty default is passed so a missing or empty key can be detected, and the caller's
         ' default is then written to the file. The 256-character buffer cuts longer values.
-        GetPrivateProfileString(iSec, iKey, "", sb, Convert.ToUInt32(sb.Capacity), iniFllPath)
+        GetPrivateProfileString(iSec, iKey, "", sb, Convert.ToUInt32(sb.Capacity), iniFullPath)
 
         Dim sWork As String = sb.ToString()
         If sWork = "" Then
-            WritePrivateProfileString(iSec, iKey, iDef, iniFllPath)
+            WritePrivateProfileString(iSec, iKey, iDef, iniFullPath)
             sWork = iDef
         End If
 
@@ -263,12 +263,12 @@ L1:
     Public Function KSPDoGetIniString2(ByVal iSec As String, _
                                        ByVal iKey As String, _
                                        ByVal iDef As String, _
-                                       ByVal iniFllPath As String) As String
+                                       ByVal iniFullPath As String) As String
         On Error GoTo L1
         Dim sb As New StringBuilder(256)
 
         ' Here the default goes to the API instead, so nothing is ever written to the file.
-        GetPrivateProfileString(iSec, iKey, iDef, sb, Convert.ToUInt32(sb.Capacity), iniFllPath)
+        GetPrivateProfileString(iSec, iKey, iDef, sb, Convert.ToUInt32(sb.Capacity), iniFullPath)
 
         KSPDoGetIniString2 = Trim(sb.ToString())
 
@@ -282,9 +282,9 @@ L1:
     Public Sub KSPDoSetIniString(ByVal iSec As String, _
                                  ByVal iKey As String, _
                                  ByVal iStr As String, _
-                                 ByVal iniFllPath As String)
+                                 ByVal iniFullPath As String)
         On Error GoTo L1
-        WritePrivateProfileString(iSec, iKey, iStr, iniFllPath)
+        WritePrivateProfileString(iSec, iKey, iStr, iniFullPath)
 
 L0:
         On Error GoTo 0

@@ -102,14 +102,12 @@ Module KSPAsyncUDP
     End Sub
 
     Public Sub KSPUDP_SendAsync(ByVal sSendData As String)
-        Dim sHostName As String = KSD_UDPSendIP
-        Dim nPort As Integer = KSD_UDPSendPort
         Dim sendBytes As Byte() = Encoding.UTF8.GetBytes(sSendData)
         ' The client is created on first use and shared with the synchronous sends below.
         ' KSPUDP_Close releases it.
         If udpClient Is Nothing Then udpClient = New UdpClient()
         udpClient.BeginSend(sendBytes, sendBytes.Length, _
-            sHostName, nPort, AddressOf KSPUDP_SendCallback, udpClient)
+            KSD_UDPSendIP, KSD_UDPSendPort, AddressOf KSPUDP_SendCallback, udpClient)
     End Sub
 
     Private Sub KSPUDP_SendCallback(ByVal ar As IAsyncResult)
